@@ -19,8 +19,8 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub CheckDBConnection_returns_on_a_database_that_does_not_exist()
-        Layer.CheckDBConnection(ConnectionString.Replace("Database=", "Database=missing_"))
+    Public Sub CheckDBConnection_fails_when_the_database_cannot_be_reached()
+        Assert.ThrowsAny(Of Exception)(Sub() Layer.CheckDBConnection(ConnectionString.Replace("Database=", "Database=missing_")))
         Layer.CheckDBConnection(ConnectionString)
     End Sub
 End Class

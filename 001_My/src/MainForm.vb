@@ -26,7 +26,12 @@ Public Class MainForm
     End Sub
 
     Private Sub AddUsersButton_Click(sender As Object, e As EventArgs) Handles AddUsersButton.Click
-        BusinessLayer.CheckDBConnection(My.Settings.ConnectionString)
+        Try
+            BusinessLayer.CheckDBConnection(My.Settings.ConnectionString)
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Text)
+            Return
+        End Try
         For Each user As UserDataUptimeLimitter In UsersListBox.Items
             BusinessLayer.AddUserToDB(user.FullName, My.Settings.ConnectionString)
         Next

@@ -9,7 +9,7 @@ Public Class DL
     ''' <remarks></remarks>
     Public Shared Sub AddUser(userLogin As String, constr As String)
         ' The lookup ignores case, so "abc" and "ABC" count as one login. If the lookup itself
-        ' fails it reports False, and the insert is then attempted.
+        ' fails its error is thrown, and no insert is attempted.
         If Not UserExists(userLogin, constr) Then
             AddUsertoDB(userLogin, constr)
         End If
@@ -49,7 +49,7 @@ Public Class DL
     End Sub
     Friend Shared Sub CheckDBConnection(connectionString As String)
         ' The name is only a probe. The result is ignored; this just runs the lookup query against
-        ' UserPocoes.
+        ' UserPocoes, whose failure is thrown to the caller.
         UserExists("dummy", connectionString)
     End Sub
     ''' <summary>
@@ -76,8 +76,8 @@ Public Class DL
             End Using
 
         Catch ex As Exception
-            ' Any failure, connection or query, is reported the same as "not found".
-            Return False
+            ' Any failure, connection or query, is thrown to the caller, not taken for "not found".
+            Throw
         End Try
     End Function
 
