@@ -35,10 +35,12 @@ Public Class DirectoryTests
 
     <Fact>
     Public Sub Without_a_domain_nothing_is_found_until_SignalADError_finds_it_again()
+        Dim support = Group("Support")
         Environment.SetEnvironmentVariable("AD_DIRECTORY_FILE", DirectoryFile & ".missing")
         Try
             WaitForDomain(False)
             Assert.Empty(Layer.GetAllADUserGroup())
+            Assert.Empty(Layer.GetADGroupUsers(New List(Of UserDataUptimeLimitter) From {support}))
             Assert.Empty(ActiveDirectory_CLS.UsersADLib.GetADUsers())
             Assert.Equal(TriState.UseDefault, ActiveDirectory_CLS.UsersADLib.IsInGroup(CurrentSid, DomainSid & "1202"))
             Assert.Null(ActiveDirectory_CLS.UsersADLib.GetNewUserDataBySID(CurrentSid))
@@ -73,6 +75,7 @@ Public Class DirectoryTests
     Public Sub GetGroupsNamesOfUser_lists_the_direct_groups()
         Assert.Equal("Sales\" & DomainSid & "1201" & vbNewLine & "Support\" & DomainSid & "1202" & vbNewLine,
                      ActiveDirectory_CLS.UsersADLib.GetGroupsNamesOfUser(DomainSid & "1102"))
+        Assert.Equal("", ActiveDirectory_CLS.UsersADLib.GetGroupsNamesOfUser(DomainSid & "9999"))
     End Sub
 
     <Fact>

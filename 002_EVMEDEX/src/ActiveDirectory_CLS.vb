@@ -36,6 +36,8 @@ Public Class ActiveDirectory_CLS
                 If s IsNot Nothing Then
                     s.Dispose()
                 End If
+                ds.Dispose()
+                de.Dispose()
             End Try
         Catch ex As Exception
         End Try
@@ -115,7 +117,11 @@ Public Class ActiveDirectory_CLS
             Dim userent As New UserDataUptimeLimitter()
             userent.SID = p.Sid.ToString
             userent.DistinguishedName = p.DistinguishedName
-            Dim fname_str = p.Sid.Translate(GetType(NTAccount)).ToString()
+            Dim fname_str As String = String.Empty
+            Try
+                fname_str = p.Sid.Translate(GetType(NTAccount)).ToString()
+            Catch ex As Exception
+            End Try
             If String.IsNullOrEmpty(fname_str) Then
                 fname_str = GetShortDomain(p) & "\" & p.SamAccountName
             End If
@@ -222,6 +228,7 @@ Public Class ActiveDirectory_CLS
                                 dude.ObjectGUID = result_user.Guid.ToString
                                 dude.DistinguishedName = result_user.DistinguishedName
                                 result.Add(dude)
+                                Continue For
                             End If
 
 
@@ -313,6 +320,9 @@ Public Class ActiveDirectory_CLS
             End If
             Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
                 Dim up As UserPrincipal = UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, userSID)
+                If up Is Nothing Then
+                    Return result
+                End If
                 For Each grouprincipal As Principal In up.GetGroups()
                     Dim gp As GroupPrincipal = grouprincipal
                     result = result & gp.Name & "\" & gp.Sid.ToString & vbNewLine
@@ -365,7 +375,7 @@ skip:
             Try
                 Dim rootDomain As String = GetRootDomain()
                 If String.IsNullOrEmpty(rootDomain) Then
-                    Return Nothing
+                    Return result
                 End If
                 Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
                     Dim gp As GroupPrincipal = GroupPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, groupSID)
@@ -498,10 +508,12 @@ skip:
 
             Dim rootDomain As String = System.DirectoryServices.ActiveDirectory.Domain.GetCurrentDomain().Forest.RootDomain.Name
             Dim up As ComputerPrincipal
-            up = ComputerPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain, rootDomain), computerName)
-            If return_value.Length = 0 Then
-                return_value = getGroupDistinguishedNamesOld(up, "")
-            End If
+            Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
+                up = ComputerPrincipal.FindByIdentity(_metaplexContext, computerName)
+                If return_value.Length = 0 Then
+                    return_value = getGroupDistinguishedNamesOld(up, "")
+                End If
+            End Using
             res = return_value
         Catch ex As Exception
             GoTo empty_

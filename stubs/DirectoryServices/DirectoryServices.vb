@@ -12,11 +12,15 @@ Namespace System.DirectoryServices
     End Enum
 
     Public Class DirectoryEntry
+        Implements IDisposable
         Public ReadOnly Property Path As String
         Public ReadOnly Property Properties As New PropertyCollection
 
         Public Sub New(path As String, username As String, password As String, authenticationType As AuthenticationTypes)
             Me.Path = path
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -48,6 +52,7 @@ Namespace System.DirectoryServices
     End Class
 
     Public Class DirectorySearcher
+        Implements IDisposable
         Private ReadOnly SearchRoot As DirectoryEntry
         Private ReadOnly Filter As String
 
@@ -72,6 +77,9 @@ Namespace System.DirectoryServices
             Next
             Return result
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class SearchResult
