@@ -17,8 +17,8 @@ Public Class ActiveDirectory_CLS
                 If (AD_GetRootDomainName IsNot Nothing) Then
                 End If
             End If
-            Dim end_watch As DateTime = DateTime.UtcNow
-            Do While String.IsNullOrEmpty(AD_GetRootDomainName) = True And DateTime.UtcNow.Subtract(end_watch).TotalSeconds < 15
+            Dim start_watch As DateTime = DateTime.UtcNow
+            Do While String.IsNullOrEmpty(AD_GetRootDomainName) = True And DateTime.UtcNow.Subtract(start_watch).TotalSeconds < 15
                 Threading.Thread.Sleep(1500)
             Loop
 
@@ -43,7 +43,7 @@ Public Class ActiveDirectory_CLS
         End Try
         Return return_value
     End Function
-    Shared _GetRootDomainName_snyc As New Object
+    Shared _GetRootDomainName_sync As New Object
     Shared _GetRootDomainName As String = CONST_GetRootDomainName
     Const CONST_GetRootDomainName As String = "E325EBCA-3410-49F1-9064-7645235F27EF"
 
@@ -65,7 +65,7 @@ Public Class ActiveDirectory_CLS
                 Do While _GetRootDomainName.Equals(CONST_GetRootDomainName)
                     Threading.Thread.Sleep(500)
                 Loop
-                SyncLock _GetRootDomainName_snyc
+                SyncLock _GetRootDomainName_sync
                     Return _GetRootDomainName
                 End SyncLock
             Catch ex As Exception
@@ -89,18 +89,18 @@ Public Class ActiveDirectory_CLS
 
                 sleepTimeInMilliseconds = 60000
                 If r IsNot Nothing Then
-                    SyncLock _GetRootDomainName_snyc
+                    SyncLock _GetRootDomainName_sync
                         _GetRootDomainName = Domain.GetCurrentDomain().Forest.RootDomain.Name
                         sleepTimeInMilliseconds = 900000
                     End SyncLock
                 Else
-                    SyncLock _GetRootDomainName_snyc
+                    SyncLock _GetRootDomainName_sync
                         _GetRootDomainName = String.Empty
                     End SyncLock
                 End If
             Catch ex As Exception
                 sleepTimeInMilliseconds = 15000
-                SyncLock _GetRootDomainName_snyc
+                SyncLock _GetRootDomainName_sync
                     _GetRootDomainName = String.Empty
                 End SyncLock
             End Try
@@ -283,21 +283,21 @@ Public Class ActiveDirectory_CLS
             End If
             Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
 
-                Using _metaplexUser As New GroupPrincipal(_metaplexContext)
+                Using _metaplexGroup As New GroupPrincipal(_metaplexContext)
 
-                    Using ps As New PrincipalSearcher(_metaplexUser)
+                    Using ps As New PrincipalSearcher(_metaplexGroup)
                         Dim un As New GroupPrincipal(_metaplexContext)
-                        For Each result_user As Principal In ps.FindAll
-                            Dim up As DirectoryEntry = result_user.GetUnderlyingObject()
-                            Dim GivenName As String = up.Properties("name").Value
+                        For Each result_group As Principal In ps.FindAll
+                            Dim up As DirectoryEntry = result_group.GetUnderlyingObject()
+                            Dim GroupName As String = up.Properties("name").Value
                             Dim DistinguishedName As String = up.Properties("distinguishedName").Value
                             Dim sid As Byte() = up.Properties("objectSid").Value
                             Dim sidText As String = New SecurityIdentifier(sid, 0).ToString
                             Dim guid As New Guid(DirectCast(up.Properties("objectGUID").Value, Byte()))
                             Dim guidText = guid.ToString()
-                            If Not GivenName Is Nothing Then
+                            If Not GroupName Is Nothing Then
                                 Dim dude As New UserDataUptimeLimitter
-                                dude.FullName = GivenName
+                                dude.FullName = GroupName
                                 dude.SID = sidText
                                 dude.ObjectGUID = guidText
                                 dude.IsGroup = True
@@ -450,7 +450,7 @@ skip:
         If cont_filt = False Then
             Try
                 filterHashes_RWLS.EnterWriteLock()
-                fhash = Getget_hash_forGroupName(ADGroupFilterEntry)
+                fhash = Get_hash_forGroupName(ADGroupFilterEntry)
                 If Not String.IsNullOrEmpty(fhash) Then
                     filterHashes.Add(ADGroupFilterEntry, fhash)
                 End If
@@ -477,15 +477,15 @@ skip:
         Return CONST_ADGROUP_FILTER_MARKER_Lower & adgroupee
     End Function
 
-    Friend Shared Function GetAllGroupNamesHashs(maschinename As String) As String()
+    Friend Shared Function GetAllGroupNamesHashs(machineName As String) As String()
         Dim res As String() = {}
         Try
 
-            Dim found__groupnames As String() = GetAllGroupNames(maschinename)
-            For Each grpnme As String In found__groupnames
+            Dim found_groupnames As String() = GetAllGroupNames(machineName)
+            For Each grpnme As String In found_groupnames
                 grpnme = grpnme.ToLower.Trim()
                 If String.IsNullOrEmpty(grpnme) Then Continue For
-                Dim f_ks As String = Getget_hash_forGroupName(CONST_ADGROUP_FILTER_MARKER_Lower & grpnme)
+                Dim f_ks As String = Get_hash_forGroupName(CONST_ADGROUP_FILTER_MARKER_Lower & grpnme)
                 If String.IsNullOrEmpty(f_ks) Then Continue For
                 If res.Contains(f_ks) Then Continue For
                 ReDim Preserve res(res.Length)
@@ -569,12 +569,12 @@ empty_:
     Private Shared Function getGroupDistinguishedNamesOld(groupCandidate As AccountManagement.Principal, Optional space As String = "") As String()
         Dim return_value() As String = {}
         Try
-            Dim x = groupCandidate.GetGroups().Count
+            Dim groupCount = groupCandidate.GetGroups().Count
             If groupCandidate.StructuralObjectClass = "group" Then
                 ReDim Preserve return_value(return_value.Length)
                 return_value(return_value.Length - 1) = groupCandidate.DistinguishedName
             End If
-            If x = 0 Then
+            If groupCount = 0 Then
                 Return return_value
             End If
             For Each grp As Principal In groupCandidate.GetGroups
@@ -618,7 +618,7 @@ empty_:
         End Try
     End Function
 
-    Private Shared Function Getget_hash_forGroupName(search_string_with_domain_filter_entries As String) As String
+    Private Shared Function Get_hash_forGroupName(search_string_with_domain_filter_entries As String) As String
         Try
             search_string_with_domain_filter_entries = CleanGroupFilter(search_string_with_domain_filter_entries)
             If String.IsNullOrEmpty(search_string_with_domain_filter_entries) Then Return String.Empty
