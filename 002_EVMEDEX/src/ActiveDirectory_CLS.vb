@@ -156,8 +156,7 @@ Public Class ActiveDirectory_CLS
                     Return Nothing
                 End If
                 Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
-                    Dim res As DateTime = UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, userSIDValue).LastLogon.Value
-                    Return res
+                    Return UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, userSIDValue).LastLogon.Value
                 End Using
             Catch ex As Exception
                 Return Nothing
@@ -171,8 +170,7 @@ Public Class ActiveDirectory_CLS
                     Return Nothing
                 End If
                 Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
-                    Dim res = UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, userSIDValue)
-                    Return res
+                    Return UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Sid, userSIDValue)
                 End Using
             Catch ex As Exception
                 Return Nothing
@@ -181,8 +179,7 @@ Public Class ActiveDirectory_CLS
 
         Private Shared Function GetUsernameLastLogOnTimeDateByGUID(ByVal userGUID As String) As Date
             Try
-                Dim result As Date = GetUserPrincipalByGUID(userGUID).LastLogon.Value.ToLocalTime()
-                Return result
+                Return GetUserPrincipalByGUID(userGUID).LastLogon.Value.ToLocalTime()
             Catch ex As Exception
                 Return Date.MinValue
             End Try
@@ -195,8 +192,7 @@ Public Class ActiveDirectory_CLS
                     Return Nothing
                 End If
                 Using _metaplexContext As New PrincipalContext(ContextType.Domain, rootDomain)
-                    Dim res = UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Guid, userGUID)
-                    Return res
+                    Return UserPrincipal.FindByIdentity(_metaplexContext, IdentityType.Guid, userGUID)
                 End Using
             Catch ex As Exception
                 Return Nothing
@@ -286,7 +282,6 @@ Public Class ActiveDirectory_CLS
                 Using _metaplexGroup As New GroupPrincipal(_metaplexContext)
 
                     Using ps As New PrincipalSearcher(_metaplexGroup)
-                        Dim un As New GroupPrincipal(_metaplexContext)
                         For Each result_group As Principal In ps.FindAll
                             Dim up As DirectoryEntry = result_group.GetUnderlyingObject()
                             Dim GroupName As String = up.Properties("name").Value
@@ -323,8 +318,7 @@ Public Class ActiveDirectory_CLS
                 If up Is Nothing Then
                     Return result
                 End If
-                For Each grouprincipal As Principal In up.GetGroups()
-                    Dim gp As GroupPrincipal = grouprincipal
+                For Each gp As Principal In up.GetGroups()
                     result = result & gp.Name & "\" & gp.Sid.ToString & vbNewLine
                 Next
             End Using
@@ -334,13 +328,11 @@ Public Class ActiveDirectory_CLS
         Public Shared Function IsInGroup(ByVal up As UserPrincipal, groupSID As String) As Boolean
             Try
                 For Each group In up.GetGroups()
-                    If DirectCast(group, GroupPrincipal).Sid.ToString.Equals(groupSID) Then Return True
+                    If group.Sid.ToString.Equals(groupSID) Then Return True
                 Next
                 Return False
             Catch ex As Exception
-                GoTo skip
             End Try
-skip:
             Dim gp As GroupPrincipal = GroupPrincipal.FindByIdentity(up.Context, IdentityType.Sid, groupSID)
             For Each m In gp.GetMembers
                 Try
@@ -498,13 +490,10 @@ skip:
     End Function
 
     Private Shared Function GetAllGroupNames(computerName As String) As String()
-        Dim res As String()
         Try
             Dim return_value As String() = {}
 
             If return_value Is Nothing OrElse return_value.Length = 0 Then return_value = GetGroupDistinguishedNamesNG()
-
-            Dim start_watch As DateTime = DateTime.UtcNow
 
             Dim rootDomain As String = System.DirectoryServices.ActiveDirectory.Domain.GetCurrentDomain().Forest.RootDomain.Name
             Dim up As ComputerPrincipal
@@ -514,13 +503,10 @@ skip:
                     return_value = getGroupDistinguishedNamesOld(up, "")
                 End If
             End Using
-            res = return_value
+            Return return_value
         Catch ex As Exception
-            GoTo empty_
+            Return {}
         End Try
-        Return res
-empty_:
-        Return {}
     End Function
 
     Private Shared Function GetGroupDistinguishedNamesNG() As String()
