@@ -46,7 +46,7 @@ Public Class UserDataUptimeLimitter
     ''' <summary>
     ''' Starts at Integer.MaxValue, the largest value the field can hold.
     ''' </summary>
-    Public Property _internalRestTimeInMinutesForToday As Integer = 2147483647
+    Public Property _internalRestTimeInMinutesForToday As Integer = Integer.MaxValue
     Public Property _internalLastConnectedTime As Date
 
     Public Class ASC_UserDataComparer
