@@ -2,7 +2,7 @@ Imports System.DirectoryServices.AccountManagement
 Imports System.Security.Cryptography
 
 ''' <summary>
-''' The directory jobs, through BL and ActiveDirectory_CLS, on the tests' directory file.
+''' The directory look-ups, through BL and ActiveDirectory_CLS, on the tests' directory file.
 ''' </summary>
 Public Class DirectoryTests
     Private ReadOnly Layer As New BL
