@@ -16,7 +16,7 @@ Public Class DL
     End Sub
 
     ''' <summary>
-    ''' ''add user to db
+    ''' add user to db
     ''' </summary>
     ''' <param name="userLogin"></param>
     ''' <param name="constr"></param>
