@@ -25,6 +25,8 @@ pgdata="${TMPDIR:-/tmp}/security-pgdata"
 as_postgres() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi; }
 if ! "$pgbin/pg_isready" -q -h localhost -p $port; then
   [ -d "$pgdata" ] || as_postgres "$pgbin/initdb" -D "$pgdata" -U postgres --auth=trust >/dev/null
+  # A server of an earlier run that is still shutting down holds the data directory: wait for it to end.
+  as_postgres "$pgbin/pg_ctl" -D "$pgdata" -m fast -w stop >/dev/null 2>&1 || true
   as_postgres "$pgbin/pg_ctl" -D "$pgdata" -o "-p $port -k /tmp" -l "$pgdata.log" -w start >/dev/null
 fi
 sql() { PGOPTIONS=--client-min-messages=warning psql -q -h localhost -p $port -U postgres "$@"; }
